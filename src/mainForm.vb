@@ -434,7 +434,7 @@ Public Class mainForm
 
                 '--- Process a client message - wait for the client to send a message        --
                 '        and read it, handle it and response with the requested information --
-                bytesRead = ct.networkStream.Read(bytes, 0, ct.clientSocket.ReceiveBufferSize)
+                bytesRead = ct.networkStream.Read(bytes, 0, bytes.Length)
                 ' An Integer compared with Nothing is a test for 0. A read of 0 bytes means the
                 ' peer closed the connection.
                 If bytesRead = Nothing Then
