@@ -213,9 +213,10 @@ Public Class mainForm
 
         '-- Read in the database --
         Try
-            ' The list is replaced before reading, so a reload never adds to the previous
-            ' contents.
-            movies = New List(Of movieData)
+            ' The movies are read into a new list, which replaces the previous one only when the
+            ' whole file has been read. A reload never adds to the previous contents, and clients
+            ' never see a list that is still being filled.
+            Dim newMovies As New List(Of movieData)
             Do While Not sr.EndOfStream
                 line = sr.ReadLine
                 data = line.Split(tab)
@@ -227,11 +228,12 @@ Public Class mainForm
                 End If
 
                 '  -- Add this movie to our database --
-                movies.Add(New movieData(i, data(0), data(1), data(2), data(3), data(4), data(5), GetFlag(data)))
+                newMovies.Add(New movieData(i, data(0), data(1), data(2), data(3), data(4), data(5), GetFlag(data)))
                 mli = New movieListItem(i, data(0), data(5))
                 i += 1
 
             Loop
+            movies = newMovies
 
         Catch ex
             statusText = "Error reading " & fn & ".  Error = " & ex.Message & ex.StackTrace
@@ -438,7 +440,7 @@ Public Class mainForm
                 ' An Integer compared with Nothing is a test for 0. A read of 0 bytes means the
                 ' peer closed the connection.
                 If bytesRead = Nothing Then
-                    Exit Sub
+                    Exit Do
                 End If
 
                 '-- Convert the response --
@@ -461,7 +463,7 @@ Public Class mainForm
                         response.Append("ACK" & ff & MLDBPath & ff & labels(0) & ff & labels(1) & ff & labels(2) & ff & labels(3))
 
                     Case "LOGOFF"
-                        numClients = numClients - 1
+                        Interlocked.Decrement(numClients)
                         SetClientStatus()
                         LogMessage(clientName & " disconnected.")
                         Exit Sub
@@ -471,15 +473,17 @@ Public Class mainForm
                             cmdData = command.Split(ff)
                             If cmdData.Length <> 2 Then
                                 LogMessage("Invalid GetDetails message: " & command)
-                                Exit Sub
+                                Exit Do
                             End If
                             ' IsNumeric is tested first so that CInt cannot throw. The range test
-                            ' works because a movie's ID equals its index in movies.
-                            If Not IsNumeric(cmdData(1)) OrElse CInt(cmdData(1)) < 0 OrElse CInt(cmdData(1)) >= movies.Count Then
+                            ' works because a movie's ID equals its index in movies. A reload
+                            ' replaces movies, so the test and the read use the same list.
+                            Dim db As List(Of movieData) = movies
+                            If Not IsNumeric(cmdData(1)) OrElse CInt(cmdData(1)) < 0 OrElse CInt(cmdData(1)) >= db.Count Then
                                 LogMessage("Invalid ID in GetDetails message: " & command)
-                                Exit Sub
+                                Exit Do
                             End If
-                            With movies(cmdData(1))
+                            With db(cmdData(1))
                                 response.Append(.ID & ff & .title & ff & .actors & ff & .duration.ToString & ff & .releaseDate & ff & .desc)
                             End With
 
@@ -498,12 +502,12 @@ Public Class mainForm
                                 errIndex = command.IndexOf(" ")
                                 If errIndex <> -1 Then command = command.Substring(0, errIndex)
                                 LogMessage("Probed by " & command)
-                                numClients = numClients - 1
+                                Interlocked.Decrement(numClients)
                                 Exit Sub
 
                             Else
                                 LogMessage("Invalid message from client: " & clientName & " with " & command)
-                                numClients = numClients - 1
+                                Interlocked.Decrement(numClients)
                                 Exit Sub
 
                             End If
@@ -533,8 +537,8 @@ Public Class mainForm
 
         End Try
 
-        '-- If we make it here, the client has shut down unexpectedly --
-        numClients = numClients - 1
+        '-- If we make it here, the client has shut down or its connection was ended --
+        Interlocked.Decrement(numClients)
         SetClientStatus()
 
     End Sub
@@ -573,16 +577,19 @@ Public Class mainForm
                 End If
 
                 If i = clientThreads.Length Then
-                    ReDim Preserve clientThreads(numClients)
+                    ReDim Preserve clientThreads(i)
                 End If
 
                 clientThreads(i).clientSocket = clientSocket
                 clientThreads(i).networkStream = clientSocket.GetStream()
-                clientThreads(i).threadID = New Thread(Sub() Me.HandleClient(clientThreads(i)))
+                ' The handler gets a copy of its slot, taken now, because i and the array change
+                ' with the next client.
+                Dim ct As clientThread = clientThreads(i)
+                clientThreads(i).threadID = New Thread(Sub() Me.HandleClient(ct))
                 clientThreads(i).threadID.Start()
 
                 ' Clients are counted when they are accepted, not when they send LOGIN.
-                numClients = numClients + 1
+                Interlocked.Increment(numClients)
                 SetClientStatus()
             Loop
 
@@ -593,6 +600,7 @@ Public Class mainForm
                 '- Do not know why we get 1 other exception when
                 '     either forceably shutting down or when last client disconnects
                 '     Error = 10004 with "A blocking operation was interrupted by a call to WSACancelBlockingCall"
+                LogMessage("Error accepting client = " & ex.Message)
             End If
 
         Catch ex As Exception
@@ -661,6 +669,7 @@ Public Class mainForm
         ' this never creates the key.
         If RegKey Is Nothing Then Return Nothing
         value = RegKey.GetValue(valuename, "")
+        RegKey.Close()
         Return value
 
     End Function

@@ -65,6 +65,28 @@ Public Class ServerTests
     End Sub
 
     <Fact>
+    Public Sub ClientsLeavingWithoutLogoffOrAfterABadGetDetailsLeaveTheServerAcceptingOthers()
+        Using other As New RunningProgram
+            Using client = other.Connect()
+                Assert.Null(Ask(client, "GetDetails" & ff & "1" & ff & "2"))
+            End Using
+            Using client = other.Connect()
+                Ask(client, "LOGIN")
+            End Using
+            Thread.Sleep(500)
+            Dim clients As New List(Of TcpClient)
+            Try
+                For n As Integer = 1 To 5
+                    clients.Add(other.Connect())
+                    Assert.StartsWith("ACK", Ask(clients.Last, "LOGIN"))
+                Next
+            Finally
+                clients.ForEach(Sub(c) c.Close())
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub DatabaseStoresABadFlagAsFalseAndReloadsWhenRewritten()
         Using other As New RunningProgram, client = other.Connect()
             ' Heat's Archive flag is "yes".
@@ -78,6 +100,13 @@ Public Class ServerTests
                 Thread.Sleep(200)
             Next
             Assert.Equal("0" & tab & "Brazil" & tab & "02:22:00" & tab & "02/20/1985" & ff & vbCrLf, reply)
+
+            ' A client is answered while a larger database is written and reloaded.
+            Dim text As String = String.Join(vbLf, Enumerable.Range(0, 20000).Select(Function(n) "Movie " & n & "|Actor|Plot|Drama|01/01/2000|01:30:00|True|False|False|False|False|False|False|False".Replace("|", tab)))
+            For attempt As Integer = 1 To 10
+                File.WriteAllBytes(other.DbFile, Encoding.ASCII.GetBytes(text))
+                Assert.NotNull(Ask(client, "FindMovie" & ff & "Flag" & tab & "-3"))
+            Next
         End Using
     End Sub
 
