@@ -132,7 +132,7 @@ Public Class mainForm
     Private Sub mainForm_FormClosing(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
 
         ' A Windows shutdown closes without asking.
-        If CType(e.CloseReason, CloseReason) <> CloseReason.WindowsShutDown Then
+        If e.CloseReason <> CloseReason.WindowsShutDown Then
             If MsgBox("Do you wish to close MLViewer", MsgBoxStyle.YesNo) = MsgBoxResult.No Then
                 e.Cancel = True
                 Exit Sub
