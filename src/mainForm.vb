@@ -200,12 +200,11 @@ Public Class mainForm
                         Continue Do
                     Else
                         LogMessage(fn & " was in use longer than " & 20 & " seconds.  Giving up.")
-                        ' 0 converts to False for the Boolean result.
-                        Return 0
+                        Return False
                     End If
                 Else
                     LogMessage("Could not open " & fn & ".  Error = " & ex.Message)
-                    Return 0
+                    Return False
                 End If
             End Try
             Exit Do
@@ -224,7 +223,7 @@ Public Class mainForm
                 '  -- Check to see if it has the correct number of fields --
                 If data.Length <> 14 Then
                     LogMessage("Wrong number of exported fields, expected 14 found " & data.Length)
-                    Return 0
+                    Return False
                 End If
 
                 '  -- Add this movie to our database --
@@ -238,7 +237,7 @@ Public Class mainForm
         Catch ex
             statusText = "Error reading " & fn & ".  Error = " & ex.Message & ex.StackTrace
             LogMessage(statusText)
-            Return 0
+            Return False
 
         Finally
             sr.Close()
