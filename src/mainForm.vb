@@ -436,9 +436,8 @@ Public Class mainForm
                 '--- Process a client message - wait for the client to send a message        --
                 '        and read it, handle it and response with the requested information --
                 bytesRead = ct.networkStream.Read(bytes, 0, bytes.Length)
-                ' An Integer compared with Nothing is a test for 0. A read of 0 bytes means the
-                ' peer closed the connection.
-                If bytesRead = Nothing Then
+                ' A read of 0 bytes means the peer closed the connection.
+                If bytesRead = 0 Then
                     Exit Do
                 End If
 
