@@ -185,7 +185,6 @@ Public Class mainForm
         Dim i As Integer
         Dim tries As Integer
         Dim ex As Exception
-        Dim statusText As String
 
         '-- Handle the case where the file cannot be opened --
         Do  ' Retry loop
@@ -235,8 +234,7 @@ Public Class mainForm
             movies = newMovies
 
         Catch ex
-            statusText = "Error reading " & fn & ".  Error = " & ex.Message & ex.StackTrace
-            LogMessage(statusText)
+            LogMessage("Error reading " & fn & ".  Error = " & ex.Message & ex.StackTrace)
             Return False
 
         Finally
