@@ -8,7 +8,7 @@ Imports System.IO
 Public Class mainForm
 
     Friend dataFileName As String
-    Private Const crlf As Char = ControlChars.Cr
+    Private Const cr As Char = ControlChars.Cr
     Private Const ff As Char = ControlChars.FormFeed
     Private Const tab As Char = ControlChars.Tab
     Private theForm As mainForm
@@ -408,7 +408,7 @@ Public Class mainForm
     '-- Start of Form Network methods  --
     Private Sub HandleClient(ByVal ct As clientThread)
 
-        ' This shadows the class-level crlf, which is a lone Cr. Every reply ends with Cr and Lf.
+        ' Every reply ends with Cr and Lf.
         Const crlf As String = vbCrLf
         Dim response As StringBuilder
         Dim bytes(8192) As Byte
