@@ -67,7 +67,7 @@ Public Class mainForm
     Friend MLDBPath As String
 
     Friend Structure clientThread
-        Friend threadID As Thread
+        Friend handlerThread As Thread
         Friend clientSocket As TcpClient
         Friend networkStream As NetworkStream
     End Structure
@@ -144,10 +144,10 @@ Public Class mainForm
         connected = False
         If clientThreads IsNot Nothing Then
             For i As Integer = 0 To clientThreads.Length - 1
-                If clientThreads(i).threadID IsNot Nothing AndAlso clientThreads(i).threadID.IsAlive Then
+                If clientThreads(i).handlerThread IsNot Nothing AndAlso clientThreads(i).handlerThread.IsAlive Then
                     If clientThreads(i).networkStream IsNot Nothing Then clientThreads(i).networkStream.Close()
-                    clientThreads(i).threadID.Interrupt()
-                    clientThreads(i).threadID.Abort()
+                    clientThreads(i).handlerThread.Interrupt()
+                    clientThreads(i).handlerThread.Abort()
                 End If
             Next
         End If
@@ -565,7 +565,7 @@ Public Class mainForm
                 ' equal to clientThreads.Length.
                 If clientThreads IsNot Nothing Then
                     For i = 0 To clientThreads.Length - 1
-                        If clientThreads(i).threadID.IsAlive = False Then Exit For
+                        If clientThreads(i).handlerThread.IsAlive = False Then Exit For
                     Next
                 Else
                     ReDim clientThreads(0)
@@ -581,8 +581,8 @@ Public Class mainForm
                 ' The handler gets a copy of its slot, taken now, because i and the array change
                 ' with the next client.
                 Dim ct As clientThread = clientThreads(i)
-                clientThreads(i).threadID = New Thread(Sub() Me.HandleClient(ct))
-                clientThreads(i).threadID.Start()
+                clientThreads(i).handlerThread = New Thread(Sub() Me.HandleClient(ct))
+                clientThreads(i).handlerThread.Start()
 
                 ' Clients are counted when they are accepted, not when they send LOGIN.
                 Interlocked.Increment(numClients)
